@@ -23,7 +23,8 @@ Module modMain
                 Dim oMsg As Object
                 oMsg = objOL.CreateItemFromTemplate(cmdArgs(0), fMsgs)
                 Dim mail As Net.Mail.MailMessage = New Net.Mail.MailMessage()
-                mail.From = New Net.Mail.MailAddress(oMsg.SenderEmailAddress, oMsg.SenderName)
+                ' A directory ("EX") address is no e-mail address; the directory gives the SMTP one.
+                mail.From = New Net.Mail.MailAddress(If(oMsg.Sender.Type = "EX", oMsg.Sender.GetExchangeUser().PrimarySmtpAddress, oMsg.SenderEmailAddress), oMsg.SenderName)
                 mail.Subject = oMsg.Subject
                 mail.IsBodyHtml = True
                 mail.Body = oMsg.HTMLBody
@@ -32,12 +33,14 @@ Module modMain
                 For r = 1 To oMsg.Recipients.Count
                     ' Types 1, 2 and 3 go to To, CC and Bcc; recipients of any other type are
                     ' dropped.
+                    Dim address As Object = oMsg.Recipients.Item(r).Address
+                    If oMsg.Recipients.Item(r).AddressEntry.Type = "EX" Then address = oMsg.Recipients.Item(r).AddressEntry.GetExchangeUser().PrimarySmtpAddress
                     If oMsg.Recipients.Item(r).Type = 1 Then
-                        mail.To.Add(New Net.Mail.MailAddress(oMsg.Recipients.Item(r).Address, oMsg.Recipients.Item(r).Name))
+                        mail.To.Add(New Net.Mail.MailAddress(address, oMsg.Recipients.Item(r).Name))
                     ElseIf oMsg.Recipients.Item(r).Type = 2 Then
-                        mail.CC.Add(New Net.Mail.MailAddress(oMsg.Recipients.Item(r).Address, oMsg.Recipients.Item(r).Name))
+                        mail.CC.Add(New Net.Mail.MailAddress(address, oMsg.Recipients.Item(r).Name))
                     ElseIf oMsg.Recipients.Item(r).Type = 3 Then
-                        mail.Bcc.Add(New Net.Mail.MailAddress(oMsg.Recipients.Item(r).Address, oMsg.Recipients.Item(r).Name))
+                        mail.Bcc.Add(New Net.Mail.MailAddress(address, oMsg.Recipients.Item(r).Name))
                     End If
                 Next r
                 Dim msgfiles As New Collection()
@@ -49,10 +52,12 @@ Module modMain
                         Throw New IOException("Invalid attachment file name.")
                     End If
                     ' The folder argument is joined to the name with no separator, so it must end
-                    ' in one. The file is saved and attached under this same path.
-                    msgfiles.Add(cmdArgs(1) & attName)
-                    oMsg.Attachments.Item(att).SaveAsFile(cmdArgs(1) & attName)
-                    mail.Attachments.Add(New Net.Mail.Attachment((cmdArgs(1) & attName)))
+                    ' in one. The file is saved and attached under this same path, which the
+                    ' attachment's number keeps apart from another of the same name; the mail
+                    ' keeps the name.
+                    msgfiles.Add(cmdArgs(1) & att & "_" & attName)
+                    oMsg.Attachments.Item(att).SaveAsFile(cmdArgs(1) & att & "_" & attName)
+                    mail.Attachments.Add(New Net.Mail.Attachment((cmdArgs(1) & att & "_" & attName)) With {.Name = attName})
                 Next att
                 ' Removes the item created from the template.
                 oMsg.Delete()
@@ -71,6 +76,7 @@ Module modMain
 
             Catch ex As Exception
                 Console.WriteLine(ex.Message)
+                Environment.ExitCode = 1
             End Try
         Else
             Console.WriteLine("Usage: MSGToEML.exe <msg_file> <output folder>")

@@ -42,6 +42,7 @@ Namespace Outlook
         Private ReadOnly parent As Folder
         Public ReadOnly Property SenderEmailAddress As String
         Public ReadOnly Property SenderName As String
+        Public ReadOnly Property Sender As AddressEntry
         Public ReadOnly Property Subject As String
         Public ReadOnly Property HTMLBody As String
         ' Outlook's collections count from 1, as Collection does.
@@ -50,13 +51,17 @@ Namespace Outlook
 
         Friend Sub New(ByVal path As String, ByVal folder As Folder)
             Using msg As New Storage.Message(path)
-                SenderEmailAddress = msg.Sender.Email
+                ' As in Outlook, an address is the one stored for its type (an "EX" one is a
+                ' directory path); MsgReader's Email is the SMTP address that the message carries.
+                SenderEmailAddress = msg.GetMapiProperty("0C1F")
                 SenderName = msg.Sender.DisplayName
+                Sender = New AddressEntry With {.Type = msg.GetMapiProperty("0C1E"), .SmtpAddress = msg.Sender.Email}
                 Subject = msg.Subject
                 ' A plain-text message gives its text as HTML.
                 HTMLBody = If(msg.BodyHtml, "<html><body><pre>" & Net.WebUtility.HtmlEncode(msg.BodyText) & "</pre></body></html>")
                 For Each r As Storage.Recipient In msg.Recipients
-                    Recipients.Add(New Recipient With {.Type = CInt(r.Type.GetValueOrDefault()), .Address = r.Email, .Name = r.DisplayName})
+                    Recipients.Add(New Recipient With {.Type = CInt(r.Type.GetValueOrDefault()), .Address = r.GetMapiProperty("3003"), .Name = r.DisplayName,
+                                   .AddressEntry = New AddressEntry With {.Type = r.AddressType, .SmtpAddress = r.Email}})
                 Next
                 For Each a As Object In msg.Attachments
                     Dim data As New IO.MemoryStream()
@@ -79,6 +84,24 @@ Namespace Outlook
         Public Type As Integer
         Public Address As String
         Public Name As String
+        Public AddressEntry As AddressEntry
+    End Class
+
+    '  There is no Exchange directory here: an entry's Exchange user has the SMTP address that
+    '  the message carries for it.
+    Public Class AddressEntry
+
+        Public Type As String
+        Friend SmtpAddress As String
+
+        Public Function GetExchangeUser() As ExchangeUser
+            Return New ExchangeUser With {.PrimarySmtpAddress = SmtpAddress}
+        End Function
+
+    End Class
+
+    Public Class ExchangeUser
+        Public PrimarySmtpAddress As String
     End Class
 
     Public Class Attachment

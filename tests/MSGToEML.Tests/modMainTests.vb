@@ -28,17 +28,30 @@ Public Class modMainTests
         Return console.ToString()
     End Function
 
-    ' Makes an .msg file with one attachment of the given name.
-    Private Function MakeMsg(ByVal attachmentName As String) As String
+    ' Makes an .msg file from a directory sender, with an attachment of each given name.
+    Private Function MakeMsg(ParamArray attachmentNames() As String) As String
         Dim msgPath As String = Path.Combine(work, "message.msg")
-        Using email As New MsgKit.Email(New MsgKit.Sender("ann@example.org", "Ann Sender"), "Quarterly report")
-            email.Recipients.AddTo("bob@example.org", "Bob To")
+        Dim directoryPath As String = "/O=EXAMPLE/OU=EXCHANGE ADMINISTRATIVE GROUP/CN=RECIPIENTS/CN="
+        Using email As New MsgKit.Email(New MsgKit.Sender(directoryPath & "ANN", "Ann Sender", MsgKit.Enums.AddressType.Ex), "Quarterly report")
+            email.Recipients.AddTo(directoryPath & "BOB", "Bob To", MsgKit.Enums.AddressType.Ex)
             email.Recipients.AddTo("cid@example.org", "Cid To")
             email.Recipients.AddCc("dee@example.org", "Dee Cc")
             email.Recipients.AddBcc("eve@example.org", "Eve Bcc")
             email.BodyHtml = "<html><body><p>Figures <b>attached</b>.</p></body></html>"
-            email.Attachments.Add(New MemoryStream(New Byte() {1, 2, 3, 4}), attachmentName)
+            For i As Integer = 0 To attachmentNames.Length - 1
+                email.Attachments.Add(New MemoryStream(New Byte() {1, 2, 3, CByte(i)}), attachmentNames(i))
+            Next
             email.Save(msgPath)
+        End Using
+        ' The message also carries the SMTP addresses of the sender (PR_SENDER_SMTP_ADDRESS) and of
+        ' Bob (PR_SMTP_ADDRESS), as Exchange stores them.
+        Using root As OpenMcdf.RootStorage = OpenMcdf.RootStorage.Open(msgPath, FileMode.Open)
+            Using smtp As Stream = root.CreateStream("__substg1.0_5D01001F")
+                smtp.Write(Text.Encoding.Unicode.GetBytes("ann@example.org"), 0, 30)
+            End Using
+            Using smtp As Stream = root.OpenStorage("__recip_version1.0_#00000000").CreateStream("__substg1.0_39FE001F")
+                smtp.Write(Text.Encoding.Unicode.GetBytes("bob@example.org"), 0, 30)
+            End Using
         End Using
         Return msgPath
     End Function
@@ -50,7 +63,7 @@ Public Class modMainTests
 
     <Fact>
     Public Sub ConvertsMsgToEml()
-        Assert.Equal("", Run(MakeMsg("sub/x.bin"), outDir))
+        Assert.Equal("", Run(MakeMsg("x.bin", "sub/x.bin"), outDir))
 
         Dim files As String() = Directory.GetFiles(outDir)
         Assert.Single(files)
@@ -61,12 +74,16 @@ Public Class modMainTests
         Assert.Equal("""Dee Cc"" <dee@example.org>", eml.Cc.ToString())
         Assert.Equal("Quarterly report", eml.Subject)
         Assert.Contains("<p>Figures <b>attached</b>.</p>", eml.HtmlBody)
-        ' Only x.bin of sub/x.bin is attached (MsgKit already keeps no more in the .msg).
-        Dim attached As MimeKit.MimePart = Assert.Single(eml.Attachments)
-        Assert.Equal("x.bin", attached.FileName)
-        Dim data As New MemoryStream()
-        attached.Content.DecodeTo(data)
-        Assert.Equal(New Byte() {1, 2, 3, 4}, data.ToArray())
+        ' Only x.bin of sub/x.bin is attached (MsgKit already keeps no more in the .msg), beside
+        ' the other x.bin.
+        Dim attached As MimeKit.MimePart() = eml.Attachments.Cast(Of MimeKit.MimePart)().ToArray()
+        Assert.Equal(2, attached.Length)
+        For i As Integer = 0 To 1
+            Assert.Equal("x.bin", attached(i).FileName)
+            Dim data As New MemoryStream()
+            attached(i).Content.DecodeTo(data)
+            Assert.Equal(New Byte() {1, 2, 3, CByte(i)}, data.ToArray())
+        Next
     End Sub
 
     <Fact>
