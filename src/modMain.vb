@@ -33,8 +33,7 @@ Module modMain
                 For r = 1 To oMsg.Recipients.Count
                     ' Types 1, 2 and 3 go to To, CC and Bcc; recipients of any other type are
                     ' dropped.
-                    Dim address As Object = oMsg.Recipients.Item(r).Address
-                    If oMsg.Recipients.Item(r).AddressEntry.Type = "EX" Then address = oMsg.Recipients.Item(r).AddressEntry.GetExchangeUser().PrimarySmtpAddress
+                    Dim address As Object = If(oMsg.Recipients.Item(r).AddressEntry.Type = "EX", oMsg.Recipients.Item(r).AddressEntry.GetExchangeUser().PrimarySmtpAddress, oMsg.Recipients.Item(r).Address)
                     If oMsg.Recipients.Item(r).Type = 1 Then
                         mail.To.Add(New Net.Mail.MailAddress(address, oMsg.Recipients.Item(r).Name))
                     ElseIf oMsg.Recipients.Item(r).Type = 2 Then
