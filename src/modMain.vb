@@ -62,10 +62,10 @@ Module modMain
                 oMsg.Delete()
                 objNS = Nothing
                 objOL = Nothing
-                Dim outlook As New Net.Mail.SmtpClient()
-                outlook.DeliveryMethod = Net.Mail.SmtpDeliveryMethod.SpecifiedPickupDirectory
-                outlook.PickupDirectoryLocation = (cmdArgs(1))
-                outlook.Send(mail)
+                Dim smtp As New Net.Mail.SmtpClient()
+                smtp.DeliveryMethod = Net.Mail.SmtpDeliveryMethod.SpecifiedPickupDirectory
+                smtp.PickupDirectoryLocation = (cmdArgs(1))
+                smtp.Send(mail)
                 ' The attachments hold their files open, so dispose before deleting them.
                 mail.Dispose()
                 Dim i As Integer
