@@ -56,7 +56,7 @@ Module modMain
                     ' keeps the name.
                     msgfiles.Add(cmdArgs(1) & att & "_" & attName)
                     oMsg.Attachments.Item(att).SaveAsFile(cmdArgs(1) & att & "_" & attName)
-                    mail.Attachments.Add(New Net.Mail.Attachment((cmdArgs(1) & att & "_" & attName)) With {.Name = attName})
+                    mail.Attachments.Add(New Net.Mail.Attachment(cmdArgs(1) & att & "_" & attName) With {.Name = attName})
                 Next att
                 ' Removes the item created from the template.
                 oMsg.Delete()
@@ -64,7 +64,7 @@ Module modMain
                 objOL = Nothing
                 Dim smtp As New Net.Mail.SmtpClient()
                 smtp.DeliveryMethod = Net.Mail.SmtpDeliveryMethod.SpecifiedPickupDirectory
-                smtp.PickupDirectoryLocation = (cmdArgs(1))
+                smtp.PickupDirectoryLocation = cmdArgs(1)
                 smtp.Send(mail)
                 ' The attachments hold their files open, so dispose before deleting them.
                 mail.Dispose()
