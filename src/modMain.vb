@@ -54,9 +54,10 @@ Module modMain
                     ' in one. The file is saved and attached under this same path, which the
                     ' attachment's number keeps apart from another of the same name; the mail
                     ' keeps the name.
-                    msgfiles.Add(cmdArgs(1) & att & "_" & attName)
-                    oMsg.Attachments.Item(att).SaveAsFile(cmdArgs(1) & att & "_" & attName)
-                    mail.Attachments.Add(New Net.Mail.Attachment(cmdArgs(1) & att & "_" & attName) With {.Name = attName})
+                    Dim attPath As String = cmdArgs(1) & att & "_" & attName
+                    msgfiles.Add(attPath)
+                    oMsg.Attachments.Item(att).SaveAsFile(attPath)
+                    mail.Attachments.Add(New Net.Mail.Attachment(attPath) With {.Name = attName})
                 Next att
                 ' Removes the item created from the template.
                 oMsg.Delete()
